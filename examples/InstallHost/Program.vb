@@ -2,7 +2,7 @@
 ' context from the command line, calls Install and Commit, or Rollback when Install fails.
 Module Program
     Function Main(ByVal args() As String) As Integer
-        Dim installer As New Installation.A02()
+        Dim installer As New Installation.PitSInstaller()
         Dim state As New Hashtable()
         installer.Context = New InstallContext(Nothing, args)
         Try

@@ -9,7 +9,7 @@ Imports System.IO
 ''' <summary>
 ''' RunInstaller(True) lets the installer find this class and run it as a custom action.
 ''' </summary>
-<RunInstaller(True)> Public Class A02
+<RunInstaller(True)> Public Class PitSInstaller
     Inherits System.Configuration.Install.Installer
 
 #Region " Component Designer generated code "

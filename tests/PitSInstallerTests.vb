@@ -1,4 +1,4 @@
-Public Class A02Tests
+Public Class PitSInstallerTests
     ' Installs in an application domain of its own, where Mono reads MONO_REGISTRY_PATH afresh,
     ' and returns the texts of the message boxes shown, then the stored date.
     Private Shared Function Install(ByVal registry As String, ParamArray parameters() As String) As String()
@@ -18,7 +18,7 @@ Public Class A02Tests
                                     shown.Add(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
                                     box.Close()
                                 End Sub
-        Dim installer As New Installation.A02()
+        Dim installer As New Installation.PitSInstaller()
         installer.Context = New InstallContext(Nothing, AppDomain.CurrentDomain.GetData("parameters"))
         installer.Install(New Hashtable())
         shown.Add(Registry.LocalMachine.OpenSubKey("SOFTWARE\PIT-S").GetValue("Install"))
