@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 Imports PitSCls
 Imports System.ComponentModel
 Imports System.Configuration.Install
@@ -53,7 +52,7 @@ Imports System.IO
         Dim sourceDir As String = Me.Context.Parameters.Item("SourceDir")
 
         ' A missing parameter counts as empty, so no licence file means demonstration mode.
-        Dim isOwnerFile As Boolean = VB.IIf(Context.Parameters.Item("OwnerFile") <> "", True, False)
+        Dim isOwnerFile As Boolean = Context.Parameters.Item("OwnerFile") <> ""
 
         Dim newDate As Date = Now
 
