@@ -59,8 +59,7 @@ Imports System.IO
         Try
             ' The install time is stored before the three months are added. A return of 0 is
             ' treated as an earlier install, and the start date is left alone.
-            Dim retValue As Integer = (New Reg(Reg.Name.Install)).SaveValue(newDate)
-            If retValue = 0 Then
+            If New Reg(Reg.Name.Install).SaveValue(newDate) = 0 Then
                 If Not isOwnerFile Then MsgBox("A previous installation was detected. Expiration date will not be changed", MsgBoxStyle.Information, "PIT-S")
             Else
                 If Not isOwnerFile Then
